@@ -1,0 +1,19 @@
+Namespace Dumper.General
+Public Class XMLItemList
+    Private sb As New Text.StringBuilder
+    Public Sub New()
+        sb.Append("<items>" & vbCrLf)
+    End Sub
+
+    Public Sub AddItem(ByVal Item As String)
+        sb.AppendFormat("<item id={0}{1}{0}></item>{2}", Chr(34), Item, vbCrLf)
+    End Sub
+
+    Public Overrides Function ToString() As String
+        sb.Append("</items>" & vbCrLf)
+        Return sb.ToString
+    End Function
+
+
+End Class
+End Namespace
