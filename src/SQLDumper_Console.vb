@@ -804,17 +804,9 @@ Module SQLDumper_Console
                                 "ELSE" & Environment.NewLine & "##INSERT_CLAUSE##"
             End If
 
-            'Add t-SQL Free command capability
-            If txt_tsql.Length = 0 Then
-                'Define command with table name
-                DB_Command = DB_Connection.CreateCommand("SELECT " & filter_cols & _
-                                                                " FROM " & ti.BigName)
-
-            Else
-                'Define command with t-sql text
-                DB_Command = DB_Connection.CreateCommand(txt_tsql.Trim)
-
-            End If
+            'Define command with table name
+            DB_Command = DB_Connection.CreateCommand("SELECT " & filter_cols & _
+                                                            " FROM " & ti.BigName)
 
             DB_Reader = DB_Command.ExecuteReader()
 
