@@ -515,23 +515,20 @@ Module SQLDumper_Console
                 ' Merges the query result with the selected tables. A table the query did not
                 ' return is put at the front. A returned one is replaced by the selected Table
                 ' object, so its columns and Checked flags are kept.
-                If hash2.Count <> chkTable.Count Then
+                For count = 1 To chkTable.Count
+                    tmpTable = DirectCast(chkTable.Item(count - 1), Table)
 
-                    For count = 1 To chkTable.Count
-                        tmpTable = DirectCast(chkTable.Item(count - 1), Table)
+                    idx = FindTableIndex(hash2, tmpTable.Name)
 
-                        idx = FindTableIndex(hash2, tmpTable.Name)
+                    ' FindTableIndex returns a 1-based position, or 0 when the name is absent.
+                    If idx = 0 Then
+                        hash2.Insert(0, tmpTable)
+                    Else
+                        hash2.Item(idx - 1) = tmpTable
+                    End If
+                Next
 
-                        ' FindTableIndex returns a 1-based position, or 0 when the name is absent.
-                        If idx = 0 Then
-                            hash2.Insert(0, tmpTable)
-                        Else
-                            hash2.Item(idx - 1) = tmpTable
-                        End If
-                    Next
-
-                    chkTable = hash2
-                End If
+                chkTable = hash2
 
             Catch ex As Exception
 
