@@ -2,6 +2,9 @@ Imports System.Diagnostics
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
+Imports Xunit
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
 ''' Starts the program as a user does (mono SQLDumperConsole.exe settings.xml) and presses Return
@@ -9,6 +12,7 @@ Imports System.Net.Sockets
 ''' </summary>
 Public Class ProgramRun
     Public Shared ReadOnly Folder As String = AppDomain.CurrentDomain.BaseDirectory
+    Public Shared ReadOnly Root As String = Path.GetFullPath(Path.Combine(Folder, "../../../../.."))
 
     Public Output As String
     Public ReadOnly Boxes As New HashSet(Of String)

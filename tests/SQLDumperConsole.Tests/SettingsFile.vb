@@ -63,8 +63,8 @@ Public Class SettingsFile
                     <encoding predefined=<%= Predefined %> custom=<%= Custom %>/>
                 </output>
             </SQLDumper>
-        Directory.CreateDirectory(Folder)
-        Dim file As String = Folder & ".xml"
+        If Folder <> "" Then Directory.CreateDirectory(Folder)
+        Dim file As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() & ".xml")
         settings.Save(file)
         Return file
     End Function
