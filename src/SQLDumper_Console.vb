@@ -907,7 +907,7 @@ Module SQLDumper_Console
                             If HasPK AndAlso chk_update Then
                                 'Generate update command
 
-                                If colcount = 1 Then
+                                If p_update_cols.Length = 0 Then
                                     p_update_cols.Append(ControlChars.Tab & "UPDATE " & ti.BigName & " SET ")
                                 End If
 
@@ -917,7 +917,7 @@ Module SQLDumper_Console
                                     ' columns.
                                     Where_Clause = Where_Clause.Replace("#" & columns.Name & "#", vColumnNames)
                                 Else
-                                    p_update_cols.Append(columns.Name & " = " & vColumnNames)
+                                    p_update_cols.Append(If(Chars.HasSpecialChars(columns.Name), "[" & columns.Name & "]", columns.Name) & " = " & vColumnNames)
 
                                     If colcount < ti.Columns.Count Then
                                         p_update_cols.Append(", ")
