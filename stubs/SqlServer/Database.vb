@@ -107,21 +107,20 @@ Public Class Database
             ids.Add(item.Groups(1).Value)
         Next
         Dim selected As String = "[" & String.Join(",", ids) & "]"
-        Dim tables As String =
+        Dim results As List(Of ResultSet) = Run(
             "WITH RECURSIVE " & LINKS & ", " &
             "depth(name, d) AS (SELECT child, 0 FROM links UNION SELECT parent, 0 FROM links " &
             "UNION SELECT l.child, depth.d + 1 FROM links l JOIN depth ON l.parent = depth.name COLLATE NOCASE " &
             "WHERE depth.d < (SELECT count(*) FROM links)), " &
             "ordered AS (SELECT m.rowid AS id, m.name AS name, max(d) AS d FROM depth JOIN sqlite_master m ON m.name = depth.name COLLATE NOCASE " &
-            "WHERE m.type = 'table' AND m.rowid IN (SELECT value FROM json_each(@ids)) GROUP BY m.rowid) "
-        If Run(tables & "SELECT count(*) FROM ordered", "@ids", selected)(0).Rows(0)(0) = 0 Then
-            Return New List(Of ResultSet)
-        End If
-        Return Run(tables & ", " & COLUMN_KEYS &
-                   "SELECT (SELECT count(*) FROM ordered o WHERE o.d < t.d OR (o.d = t.d AND o.name < t.name COLLATE NOCASE)) + 1 AS order_id, " &
-                   "t.id, t.name, c.name_type, c.name_column, c.colorder, t.id, c.CONSTRAINT_TYPE " &
-                   "FROM ordered t JOIN keys c ON c.id = t.id ORDER BY order_id, c.colorder, c.rank",
-                   "@ids", selected, "@type", "table")
+            "WHERE m.type = 'table' AND m.rowid IN (SELECT value FROM json_each(@ids)) GROUP BY m.rowid), " & COLUMN_KEYS &
+            "SELECT (SELECT count(*) FROM ordered o WHERE o.d < t.d OR (o.d = t.d AND o.name < t.name COLLATE NOCASE)) + 1 AS order_id, " &
+            "t.id, t.name, c.name_type, c.name_column, c.colorder, t.id, c.CONSTRAINT_TYPE " &
+            "FROM ordered t JOIN keys c ON c.id = t.id ORDER BY order_id, c.colorder, c.rank",
+            "@ids", selected, "@type", "table")
+        ' Every table has a column, so no row means that none of the ids takes part.
+        If results(0).Rows.Count = 0 Then results.Clear()
+        Return results
     End Function
 
     ''' <summary>
