@@ -4,13 +4,11 @@ Imports SQLDumperConsole
 Imports Xunit
 
 Public Class DumpTests
-    Private Shared ReadOnly Root As String = ProgramRun.Root
-
     ''' <summary>
     ''' The README's example settings, pointed at the stand-in and at a new folder.
     ''' </summary>
     Private Shared Function ReadmeSettings(ByVal server As String, ByVal folder As String, Optional ByVal password As String = "Secret#1") As String
-        Dim readme As String = File.ReadAllText(Path.Combine(Root, "README.md"))
+        Dim readme As String = File.ReadAllText(Path.Combine(ProgramRun.Root, "README.md"))
         Dim settings As String = Regex.Match(readme, "```xml\s*(.*?)```", RegexOptions.Singleline).Groups(1).Value
         settings = Regex.Replace(settings, "<server>.*</server>", "<server>" & server & "</server>")
         settings = Regex.Replace(settings, "<folder>.*</folder>", "<folder>" & folder & "</folder>")
@@ -22,7 +20,7 @@ Public Class DumpTests
 
     <Fact>
     Public Sub TheReadmeExampleDumpsTheShippedScript()
-        Using server As New StandIn(Path.Combine(Root, "stubs/SqlServer/Shop.sql"))
+        Using server As New StandIn(StandIn.Shop)
             Dim folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
             Dim run As ProgramRun = ProgramRun.Start(ReadmeSettings(server.Server, folder))
             Assert.Empty(run.Boxes)
@@ -38,7 +36,7 @@ Public Class DumpTests
 
     <Fact>
     Public Sub AWrongPasswordEndsInTheConnectionError()
-        Using server As New StandIn(Path.Combine(Root, "stubs/SqlServer/Shop.sql"))
+        Using server As New StandIn(StandIn.Shop)
             Dim folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
             Dim run As ProgramRun = ProgramRun.Start(ReadmeSettings(server.Server, folder, "wrong"))
             Assert.Contains("Error trying connect to database", run.Output)

@@ -8,8 +8,6 @@ Imports Xunit
 ''' Each job of the settings file, run through the program on the stand-in.
 ''' </summary>
 Public Class JobTests
-    Private Shared ReadOnly Shop As String = Path.Combine(ProgramRun.Root, "stubs/SqlServer/Shop.sql")
-
     ''' <summary>
     ''' Writes a script for the stand-in; the database takes the name given.
     ''' </summary>
@@ -32,7 +30,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub OneFileHoldsTheSelectedTablesAndViews()
-        Using server As New StandIn(Shop)
+        Using server As New StandIn(StandIn.Shop)
             Dim text As String = Dump(New SettingsFile With {.Server = server.Server, .Tables = {
                 SettingsFile.Item("table", "dbo.Customers", "Id", "Name"), Employees},
                 .Views = {SettingsFile.Item("view", "[dbo].[CustomerOrders]", "Customer", "Total")}}, "Shop.sql")
@@ -51,7 +49,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub InsertColumnNamesTheColumnsOfEveryInsert()
-        Using server As New StandIn(Shop)
+        Using server As New StandIn(StandIn.Shop)
             Dim text As String = Dump(New SettingsFile With {.Server = server.Server, .Tables = {Employees}, .Options = "insert_column=""true"""}, "Shop.sql")
             Assert.Contains("INSERT dbo.Employees (Id, Name, ManagerId) VALUES (1, N'Rita Boss', NULL)", text)
         End Using
@@ -71,7 +69,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub OneFilePerTableReplacesEachTablesFile()
-        Using server As New StandIn(Shop)
+        Using server As New StandIn(StandIn.Shop)
             Dim settings As New SettingsFile With {.Server = server.Server, .Tables = {Employees}, .Options = "one_file_per_table=""true""", .TsqlName = "Bosses",
                 .Tsql = "SELECT Name FROM Employees WHERE ManagerId IS NULL"}
             Dump(settings, "Shop.dbo.Employees.sql")
@@ -109,7 +107,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub AFailingQueryIsReportedAndTheRunGoesOn()
-        Using server As New StandIn(Shop)
+        Using server As New StandIn(StandIn.Shop)
             Dim settings As New SettingsFile With {.Server = server.Server, .Tables = {Employees}, .TsqlName = "Broken", .Tsql = "SELECT * FROM Nowhere"}
             Dim run As ProgramRun = ProgramRun.Start(settings.Save())
             Assert.Contains("Your T-SQL command has given an error", run.Output)
@@ -138,7 +136,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub MistakesInTheSettingsStopTheRun()
-        Using server As New StandIn(Shop)
+        Using server As New StandIn(StandIn.Shop)
             Dim noFolder As ProgramRun = ProgramRun.Start(New SettingsFile With {.Server = server.Server, .Folder = ""}.Save())
             Assert.DoesNotContain("Start Processing", noFolder.Output)
             Assert.Single(noFolder.Boxes)
@@ -152,7 +150,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub WindowsAuthenticationReportsTheConnectionError()
-        Using server As New StandIn(Shop)
+        Using server As New StandIn(StandIn.Shop)
             Dim run As ProgramRun = ProgramRun.Start(New SettingsFile With {.Server = server.Server, .AuthMethod = "Windows Authentication"}.Save())
             Assert.Contains("Error trying connect to database", run.Output)
             Assert.NotEmpty(run.Boxes)

@@ -8,6 +8,7 @@ Imports System.IO
 Public Class StandIn
     Implements IDisposable
 
+    Public Shared ReadOnly Shop As String = Path.Combine(ProgramRun.Root, "stubs/SqlServer/Shop.sql")
     Public ReadOnly Port As Integer = ProgramRun.FreePort()
     Private ReadOnly _server As Process
 
