@@ -582,14 +582,14 @@ Module SQLDumper_Console
                 Try
                     ' In per-table mode, old output for this owner and table is removed: the base
                     ' file, then numbered parts up to the first gap.
-                    File.Delete(filename & "." & ti.Owner & "." & ti.Name & FILE_EXTENSION)
+                    File.Delete(tmpfilename & FILE_EXTENSION)
 
                     vFound = True
                     i_file_count = 0
                     While vFound
                         i_file_count += 1
-                        If File.Exists(filename & "." & ti.Owner & "." & ti.Name & "." & Utils.Zero10(i_file_count) & FILE_EXTENSION) Then
-                            File.Delete(filename & "." & ti.Owner & "." & ti.Name & "." & Utils.Zero10(i_file_count) & FILE_EXTENSION)
+                        If File.Exists(tmpfilename & "." & Utils.Zero10(i_file_count) & FILE_EXTENSION) Then
+                            File.Delete(tmpfilename & "." & Utils.Zero10(i_file_count) & FILE_EXTENSION)
                         Else
                             vFound = False
                         End If

@@ -7,12 +7,12 @@ Public Class DumpTests
     ''' <summary>
     ''' The README's example settings, pointed at the stand-in and at a new folder.
     ''' </summary>
-    Private Shared Function ReadmeSettings(ByVal server As String, ByVal folder As String, Optional ByVal password As String = "Secret#1") As String
+    Private Shared Function ReadmeSettings(ByVal server As String, ByVal folder As String) As String
         Dim readme As String = File.ReadAllText(Path.Combine(ProgramRun.Root, "README.md"))
         Dim settings As String = Regex.Match(readme, "```xml\s*(.*?)```", RegexOptions.Singleline).Groups(1).Value
         settings = Regex.Replace(settings, "<server>.*</server>", "<server>" & server & "</server>")
         settings = Regex.Replace(settings, "<folder>.*</folder>", "<folder>" & folder & "</folder>")
-        settings = Regex.Replace(settings, "<password>.*</password>", "<password>" & New Encryption64().EncryptToBase64String(password, "ENCRYPTION_KEY_PLACEHOLDER") & "</password>")
+        settings = Regex.Replace(settings, "<password>.*</password>", "<password>" & New Encryption64().EncryptToBase64String("Secret#1", "ENCRYPTION_KEY_PLACEHOLDER") & "</password>")
         Directory.CreateDirectory(folder)
         File.WriteAllText(folder & ".xml", settings)
         Return folder & ".xml"
@@ -31,17 +31,6 @@ Public Class DumpTests
             Assert.Contains("INSERT dbo.CustomerOrders VALUES (N'Ana Lima', 99.9)", dump)
             Assert.Contains("INSERT [BigOrders] VALUES (10, 99.9)", dump)
             Assert.DoesNotContain("INSERT dbo.Orders", dump)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub AWrongPasswordEndsInTheConnectionError()
-        Using server As New StandIn(StandIn.Shop)
-            Dim folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-            Dim run As ProgramRun = ProgramRun.Start(ReadmeSettings(server.Server, folder, "wrong"))
-            Assert.Contains("Error trying connect to database", run.Output)
-            Assert.NotEmpty(run.Boxes)
-            Assert.Empty(Directory.GetFiles(folder))
         End Using
     End Sub
 

@@ -69,15 +69,16 @@ Public Class JobTests
 
     <Fact>
     Public Sub OneFilePerTableReplacesEachTablesFile()
-        Using server As New StandIn(StandIn.Shop)
-            Dim settings As New SettingsFile With {.Server = server.Server, .Tables = {Employees}, .Options = "one_file_per_table=""true""", .TsqlName = "Bosses",
-                .Tsql = "SELECT Name FROM Employees WHERE ManagerId IS NULL"}
-            Dump(settings, "Shop.dbo.Employees.sql")
-            Dim text As String = Dump(settings, "Shop.dbo.Employees.sql")
-            Assert.Contains("Table : 'Employees'", text)
-            Assert.Equal(1, Regex.Matches(text, "VALUES \(1, N'Rita Boss', NULL\)").Count)
-            Assert.Equal(1, Regex.Matches(File.ReadAllText(Path.Combine(settings.Folder, "Shop.Bosses.sql")), "INSERT \[Bosses\] VALUES \('Rita Boss'\)").Count)
-            Assert.False(File.Exists(Path.Combine(settings.Folder, "Shop.sql")))
+        Using server As New StandIn(Script("Depot", "CREATE TABLE [Order Lines] (LineNo int PRIMARY KEY, Item nvarchar(30));" &
+                                                    "INSERT INTO [Order Lines] VALUES (1, 'Bolt'); INSERT INTO [Order Lines] VALUES (2, 'Nut');"))
+            Dim settings As New SettingsFile With {.Server = server.Server, .Database = "Depot", .Options = "one_file_per_table=""true""",
+                .Tables = {SettingsFile.Item("table", "dbo.Order Lines", "LineNo", "Item")}, .TsqlName = "Bolts", .Tsql = "SELECT Item FROM [Order Lines] WHERE LineNo = 1"}
+            Dump(settings, "Depot.dbo.[Order Lines].sql")
+            Dim text As String = Dump(settings, "Depot.dbo.[Order Lines].sql")
+            Assert.Contains("Table : 'Order Lines'", text)
+            Assert.Equal(2, Regex.Matches(text, "INSERT dbo.\[Order Lines\] VALUES").Count)
+            Assert.Equal(1, Regex.Matches(File.ReadAllText(Path.Combine(settings.Folder, "Depot.Bolts.sql")), "INSERT \[Bolts\] VALUES \('Bolt'\)").Count)
+            Assert.False(File.Exists(Path.Combine(settings.Folder, "Depot.sql")))
         End Using
     End Sub
 
