@@ -23,7 +23,7 @@ Public Class Encryption64
             Dim encoding As System.Text.Encoding = System.Text.Encoding.UTF8
             Return encoding.GetString(ms.ToArray())
         Catch ex As System.Exception
-            Return ex.Message
+            Throw
         End Try
     End Function
     Public Function EncryptToBase64String(ByVal stringToEncrypt As String, ByVal SEncryptionKey As String) As String
@@ -38,7 +38,7 @@ Public Class Encryption64
             cs.FlushFinalBlock()
             Return Convert.ToBase64String(ms.ToArray())
         Catch ex As System.Exception
-            Return ex.Message
+            Throw
         End Try
     End Function
 

@@ -44,8 +44,8 @@ Module SQLDumper_Console
     Private txtDBName As String
 
     Private txt_output_dir As String
-    Private txt_tblname_query As String 'Define the output filename
-    Private txt_tsql As String
+    Private txt_tblname_query As String = String.Empty 'Define the output filename
+    Private txt_tsql As String = String.Empty
     Private txt_max_filesize As String
 
     Private chk_define_output As Boolean
@@ -1098,7 +1098,7 @@ Module SQLDumper_Console
                         If Not (DB_Reader.Item(count).GetType.ToString = "System.DBNull") Then
                             Select Case CStr(DB_Reader.Item(count).GetType.ToString)
                                 Case "System.Int16", "System.Int32", "System.Int64", "System.Double", "System.Decimal"
-                                    varFieldValue = CStr(DB_Reader.Item(count))
+                                    varFieldValue = CStr(DB_Reader.Item(count)).Replace(",", ".")
                                 Case "System.String"
                                     varFieldValue = "'" + CStr(DB_Reader.Item(count)).Replace("'", "''") + "'"
                                 Case "System.DateTime"

@@ -31,7 +31,7 @@ Public Class JobTests
     <Fact>
     Public Sub OneFileHoldsTheSelectedTablesAndViews()
         Using server As New StandIn(StandIn.Shop)
-            Dim text As String = Dump(New SettingsFile With {.Server = server.Server, .Tables = {
+            Dim text As String = Dump(New SettingsFile With {.Server = server.Server, .TsqlName = Nothing, .Tables = {
                 SettingsFile.Item("table", "dbo.Customers", "Id", "Name"), Employees},
                 .Views = {SettingsFile.Item("view", "[dbo].[CustomerOrders]", "Customer", "Total")}}, "Shop.sql")
             Assert.StartsWith("/*", text.TrimStart(ChrW(&HFEFF)))
@@ -146,6 +146,8 @@ Public Class JobTests
             Dim badMethod As ProgramRun = ProgramRun.Start(New SettingsFile With {.Server = server.Server, .AuthMethod = "Basic"}.Save())
             Assert.Contains("Invalid Authentication Method", badMethod.Output)
             Assert.DoesNotContain("Attempt to connect", badMethod.Output)
+            Dim otherKey As ProgramRun = ProgramRun.Start(New SettingsFile With {.Server = server.Server, .EncryptionKey = "another key"}.Save())
+            Assert.DoesNotContain("Attempt to connect", otherKey.Output)
         End Using
     End Sub
 

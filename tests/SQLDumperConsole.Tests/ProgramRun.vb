@@ -7,8 +7,9 @@ Imports Xunit
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Starts the program as a user does (mono SQLDumperConsole.exe settings.xml) and presses Return
-''' on each message box that it shows, through xdotool on the display that the tests run under.
+''' Starts the program as a user does (mono SQLDumperConsole.exe settings.xml), in a culture that
+''' writes decimals with a comma, and presses Return on each message box that it shows, through
+''' xdotool on the display that the tests run under.
 ''' </summary>
 Public Class ProgramRun
     Public Shared ReadOnly Folder As String = AppDomain.CurrentDomain.BaseDirectory
@@ -24,6 +25,7 @@ Public Class ProgramRun
         info.RedirectStandardInput = True
         info.RedirectStandardOutput = True
         info.EnvironmentVariables("MONO_IOMAP") = "all"
+        info.EnvironmentVariables("LANG") = "pt_BR.UTF-8"
         Using program As Process = Process.Start(info)
             program.StandardInput.Close()
             Dim output = program.StandardOutput.ReadToEndAsync()

@@ -13,8 +13,15 @@ Public Class SettingsFile
     Public Database As String = "Shop"
     Public Login As String = "sa"
     Public Password As String = "Secret#1"
+    ''' <summary>
+    ''' The key that Login and Password are encrypted with: the program's, unless a test sets another.
+    ''' </summary>
+    Public EncryptionKey As String = "ENCRYPTION_KEY_PLACEHOLDER"
     Public Tables As XElement() = {}
     Public Views As XElement() = {}
+    ''' <summary>
+    ''' The custom query's name; Nothing writes an empty tsql element.
+    ''' </summary>
     Public TsqlName As String = ""
     Public Tsql As String = ""
     Public Options As String = ""
@@ -48,13 +55,13 @@ Public Class SettingsFile
                     <auth_method><%= AuthMethod %></auth_method>
                     <server><%= Server %></server>
                     <database><%= Database %></database>
-                    <login><%= key.EncryptToBase64String(Login, "ENCRYPTION_KEY_PLACEHOLDER") %></login>
-                    <password><%= key.EncryptToBase64String(Password, "ENCRYPTION_KEY_PLACEHOLDER") %></password>
+                    <login><%= key.EncryptToBase64String(Login, EncryptionKey) %></login>
+                    <password><%= key.EncryptToBase64String(Password, EncryptionKey) %></password>
                 </connection>
                 <data>
                     <tables><%= Tables %></tables>
                     <views><%= Views %></views>
-                    <tsql><name><%= TsqlName %></name><query><%= Tsql %></query></tsql>
+                    <tsql><%= If(TsqlName Is Nothing, Nothing, {<name><%= TsqlName %></name>, <query><%= Tsql %></query>}) %></tsql>
                 </data>
                 <%= options %>
                 <output setOutputFile=<%= SetOutputFile.ToString().ToLower() %>>
