@@ -698,7 +698,7 @@ Module SQLDumper_Console
         Dim filter_cols As String = ""
         Dim columns As Column
         Dim DB_Command As DBCommand
-        Dim DB_Reader As DBReader
+        Dim DB_Reader As DBReader = Nothing
         Dim vColumnNames As String = ""
         Dim Constraints As String
 
@@ -1033,6 +1033,8 @@ Module SQLDumper_Console
             DB_Reader.Close()
             DB_Command.Dispose()
         Catch ex As Exception
+            ' Closed here too, or the next table's query fails on the shared connection.
+            If Not IsNothing(DB_Reader) Then DB_Reader.Close()
             ErrorMessage(ex.Message, _
                 "An error occurred while attempting to dump a table information.")
 
@@ -1376,9 +1378,9 @@ Module SQLDumper_Console
     End Function
 
     ''' <summary>
-    ''' Fills prev_str with DROP CONSTRAINT and next_str with ADD CONSTRAINT for self-referencing
-    ''' foreign keys of ti. Returns True if at least one key had both of its columns resolved. The
-    ''' table is matched by name only, with quotes doubled.
+    ''' Appends to prev_str a DROP CONSTRAINT and to next_str an ADD CONSTRAINT for each
+    ''' self-referencing foreign key of ti. Returns True if at least one key had both of its
+    ''' columns resolved. The table is matched by name only, with quotes doubled.
     ''' </summary>
     Public Function GetOwnConstraintsString(ByVal ti As Table, ByRef prev_str As String, ByRef next_str As String) As Boolean
         Dim OConn As DBConnection
@@ -1443,9 +1445,9 @@ Module SQLDumper_Console
                     OCReader.Read()
                     RCReader.Read()
 
-                    prev_str = "ALTER TABLE " + Chars.FilterTblName(Utils.FormatString(OReader.Item("user_name"), "") + "." + Utils.FormatString(OReader.Item("tbl_name"), ""), False) + " DROP CONSTRAINT " + Utils.FormatString(OReader.Item("fk_name"), "") + ControlChars.NewLine + ControlChars.NewLine
+                    prev_str &= "ALTER TABLE " + Chars.FilterTblName(Utils.FormatString(OReader.Item("user_name"), "") + "." + Utils.FormatString(OReader.Item("tbl_name"), ""), False) + " DROP CONSTRAINT " + Utils.FormatString(OReader.Item("fk_name"), "") + ControlChars.NewLine + ControlChars.NewLine
 
-                    next_str = ControlChars.NewLine + ControlChars.NewLine + _
+                    next_str &= ControlChars.NewLine + ControlChars.NewLine + _
                                                 "ALTER TABLE " + Chars.FilterTblName(Utils.FormatString(OReader.Item("user_name"), "") + "." + Utils.FormatString(OReader.Item("tbl_name"), ""), False) + _
                                                     " ADD CONSTRAINT [" + Utils.FormatString(OReader.Item("fk_name"), "") + _
                                                         "] FOREIGN KEY (" & _

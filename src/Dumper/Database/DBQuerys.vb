@@ -110,7 +110,7 @@ Public Class DBQuerys
                 "SELECT  rkeyid" & vbCrLf & _
                 "FROM sysforeignkeys " & vbCrLf & _
                 "WHERE rkeyid in (select id from @tbl WHERE order_id = 50000) " & vbCrLf & _
-                "and fkeyid in (select id from @tbl WHERE order_id = 50000) " & vbCrLf & _
+                "and fkeyid in (select id from @tbl WHERE order_id = 100000) " & vbCrLf & _
                 ")" & vbCrLf & _
                 "" & vbCrLf & _
                 "/* 5000 -> têm fkeys em 0 para fkeys em 40000 */" & vbCrLf & _

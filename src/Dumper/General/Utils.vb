@@ -17,7 +17,8 @@ Public Class Utils
 
     Public Shared Function ElapsedTime(ByVal StartTime As DateTime, ByVal EndTime As DateTime) As String
         Dim X As DateTime = New DateTime(EndTime.Ticks - StartTime.Ticks)
-        Return FormatTime(X)
+        ' Whole hours from the ticks, so a duration of a day or more keeps its days.
+        Return Zero10(X.Ticks \ TimeSpan.TicksPerHour) & ":" & Zero10(X.Minute) & ":" & Zero10(X.Second)
     End Function
 
     Public Shared Function CalculateTime(ByVal inicio As Date, ByVal Fim As Date) As String

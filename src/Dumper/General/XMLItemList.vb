@@ -6,12 +6,11 @@ Public Class XMLItemList
     End Sub
 
     Public Sub AddItem(ByVal Item As String)
-        sb.AppendFormat("<item id={0}{1}{0}></item>{2}", Chr(34), Item, vbCrLf)
+        sb.AppendFormat("<item id={0}{1}{0}></item>{2}", Chr(34), Security.SecurityElement.Escape(Item), vbCrLf)
     End Sub
 
     Public Overrides Function ToString() As String
-        sb.Append("</items>" & vbCrLf)
-        Return sb.ToString
+        Return sb.ToString & "</items>" & vbCrLf
     End Function
 
 
