@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Text.RegularExpressions
-Imports SQLDumperConsole
 Imports Xunit
 
 Public Class DumpTests
@@ -12,7 +11,6 @@ Public Class DumpTests
         Dim settings As String = Regex.Match(readme, "```xml\s*(.*?)```", RegexOptions.Singleline).Groups(1).Value
         settings = Regex.Replace(settings, "<server>.*</server>", "<server>" & server & "</server>")
         settings = Regex.Replace(settings, "<folder>.*</folder>", "<folder>" & folder & "</folder>")
-        settings = Regex.Replace(settings, "<password>.*</password>", "<password>" & New Encryption64().EncryptToBase64String("Secret#1", "ENCRYPTION_KEY_PLACEHOLDER") & "</password>")
         Directory.CreateDirectory(folder)
         File.WriteAllText(folder & ".xml", settings)
         Return folder & ".xml"
