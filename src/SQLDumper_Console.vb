@@ -478,7 +478,7 @@ Module SQLDumper_Console
     Public Function SortingTables(ByRef chkTable As ArrayList) As Boolean
         Dim DB_Reader As DBReader
         Dim DB_Command As DBCommand
-        Dim hash2 As New ArrayList
+        Dim sortedTables As New ArrayList
         Dim count As Integer
         Dim current_tbl_bkp As String = ""
         Dim idx As Integer
@@ -504,7 +504,7 @@ Module SQLDumper_Console
                                                     Utils.FormatInt(DB_Reader.Item("id"), 0), _
                                                     Utils.FormatString(DB_Reader.Item("name"), ""))
 
-                        hash2.Add(tmpTable)
+                        sortedTables.Add(tmpTable)
                     End If
 
                     System.Windows.Forms.Application.DoEvents()
@@ -518,17 +518,17 @@ Module SQLDumper_Console
                 For count = 1 To chkTable.Count
                     tmpTable = DirectCast(chkTable.Item(count - 1), Table)
 
-                    idx = FindTableIndex(hash2, tmpTable.Name)
+                    idx = FindTableIndex(sortedTables, tmpTable.Name)
 
                     ' FindTableIndex returns a 1-based position, or 0 when the name is absent.
                     If idx = 0 Then
-                        hash2.Insert(0, tmpTable)
+                        sortedTables.Insert(0, tmpTable)
                     Else
-                        hash2.Item(idx - 1) = tmpTable
+                        sortedTables.Item(idx - 1) = tmpTable
                     End If
                 Next
 
-                chkTable = hash2
+                chkTable = sortedTables
 
             Catch ex As Exception
 
@@ -699,7 +699,7 @@ Module SQLDumper_Console
         Dim columns As Column
         Dim DB_Command As DBCommand
         Dim DB_Reader As DBReader = Nothing
-        Dim vColumnNames As String = ""
+        Dim vColumnValue As String = ""
         Dim Constraints As String
 
         Dim TmpPrevContraints As String
@@ -873,29 +873,29 @@ Module SQLDumper_Console
                                         ' The value is converted with the current culture, so a
                                         ' comma decimal separator is turned into a dot for SQL,
                                         ' e.g. "3,5" becomes 3.5.
-                                        vColumnNames = CStr(DB_Reader.Item(columns.Name)).Replace(",", ".")
+                                        vColumnValue = CStr(DB_Reader.Item(columns.Name)).Replace(",", ".")
                                     Case Dumper.Types.SQL.sqlString
                                         ' Single quotes are doubled so the literal stays closed,
                                         ' e.g. O'Brien becomes 'O''Brien'.
-                                        vColumnNames = "'" & CStr(DB_Reader.Item(columns.Name)).Replace("'", "''") & "'"
+                                        vColumnValue = "'" & CStr(DB_Reader.Item(columns.Name)).Replace("'", "''") & "'"
                                     Case Dumper.Types.SQL.sqlStringUnicode
-                                        vColumnNames = "N'" & CStr(DB_Reader.Item(columns.Name)).Replace("'", "''") & "'"
+                                        vColumnValue = "N'" & CStr(DB_Reader.Item(columns.Name)).Replace("'", "''") & "'"
                                     Case Dumper.Types.SQL.sqlDateTime
-                                        vColumnNames = "'" & Utils.Format_Date(CDate(DB_Reader.Item(columns.Name))) & "'"
+                                        vColumnValue = "'" & Utils.Format_Date(CDate(DB_Reader.Item(columns.Name))) & "'"
                                     Case Dumper.Types.SQL.sqlBinary
-                                        vColumnNames = Utils.BinaryToHex(CType(DB_Reader.Item(columns.Name), Byte()))
+                                        vColumnValue = Utils.BinaryToHex(CType(DB_Reader.Item(columns.Name), Byte()))
                                     Case Dumper.Types.SQL.sqlBoolean
-                                        vColumnNames = Utils.FormatInt(DB_Reader.Item(columns.Name), 0).ToString
+                                        vColumnValue = Utils.FormatInt(DB_Reader.Item(columns.Name), 0).ToString
                                     Case Dumper.Types.SQL.sqlGUID
-                                        vColumnNames = "'" & DirectCast(DB_Reader.Item(columns.Name), Guid).ToString & "'"
+                                        vColumnValue = "'" & DirectCast(DB_Reader.Item(columns.Name), Guid).ToString & "'"
                                     Case Else
-                                        vColumnNames = "'" & CStr(DB_Reader.Item(columns.Name)).Replace("'", "''").Trim & "'"
+                                        vColumnValue = "'" & CStr(DB_Reader.Item(columns.Name)).Replace("'", "''").Trim & "'"
                                 End Select
                             Else
-                                vColumnNames = "NULL"
+                                vColumnValue = "NULL"
                             End If
 
-                            p_data.Append(vColumnNames)
+                            p_data.Append(vColumnValue)
 
                             ' The separator depends on the column's position in the whole table,
                             ' not on whether a later column is checked. A trailing ", " can
@@ -915,9 +915,9 @@ Module SQLDumper_Console
                                     ' A primary key value goes into the WHERE clause instead of
                                     ' the SET list, so the generated UPDATE never changes key
                                     ' columns.
-                                    Where_Clause = Where_Clause.Replace("#" & columns.Name & "#", vColumnNames)
+                                    Where_Clause = Where_Clause.Replace("#" & columns.Name & "#", vColumnValue)
                                 Else
-                                    p_update_cols.Append(If(Chars.HasSpecialChars(columns.Name), "[" & columns.Name & "]", columns.Name) & " = " & vColumnNames)
+                                    p_update_cols.Append(If(Chars.HasSpecialChars(columns.Name), "[" & columns.Name & "]", columns.Name) & " = " & vColumnValue)
 
                                     If colcount < ti.Columns.Count Then
                                         p_update_cols.Append(", ")
@@ -1226,21 +1226,21 @@ Module SQLDumper_Console
     ''' is left out.
     ''' </summary>
     Public Function getHeader(Optional ByVal tbl As String = "") As String
-        Dim strHeade As String
+        Dim strHeader As String
 
-        strHeade = "/*" + Environment.NewLine + ControlChars.Tab + My.Application.Info.Title + " - version " + Functions.Version() + Environment.NewLine + _
+        strHeader = "/*" + Environment.NewLine + ControlChars.Tab + My.Application.Info.Title + " - version " + Functions.Version() + Environment.NewLine + _
                 ControlChars.Tab + My.Application.Info.CompanyName + Environment.NewLine + _
                         Environment.NewLine + _
                     ControlChars.Tab + "Database : `" + getDBName() + "` " + Environment.NewLine
 
         If tbl <> "" Then
-            strHeade += ControlChars.Tab & "Table : '" & tbl & "'" & Environment.NewLine & _
+            strHeader += ControlChars.Tab & "Table : '" & tbl & "'" & Environment.NewLine & _
                         Environment.NewLine
         End If
 
-        strHeade += "*/"
+        strHeader += "*/"
 
-        Return strHeade
+        Return strHeader
     End Function
 
     Private Sub FillColumns(ByVal ti As Table)
@@ -1395,13 +1395,13 @@ Module SQLDumper_Console
         Dim OCReader As DBReader
         Dim RCReader As DBReader
 
-        Dim strContraints As Boolean
+        Dim HasContraints As Boolean
         Dim GET_Constraint_Name As String
         Dim GET_Constraint_CReference As String
         Dim GET_Constraint_RReference As String
 
         Try
-            strContraints = False
+            HasContraints = False
             GET_Constraint_Name = " SELECT su.name as user_name, object_name(sfk.fkeyid) as tbl_name,sfk.*, so.name as fk_name " & _
                             " FROM sysforeignkeys sfk INNER JOIN sysobjects so  ON sfk.constid = so.id " & _
                             " INNER JOIN sysusers su ON so.uid = su.uid " & _
@@ -1457,7 +1457,7 @@ Module SQLDumper_Console
                                                                     "    [" + Utils.FormatString(RCReader.Item("name"), "") + "] ) " & _
                                            ControlChars.NewLine + ControlChars.NewLine
 
-                    strContraints = True
+                    HasContraints = True
                 End If
                 RCReader.Close()
                 OCReader.Close()
@@ -1467,7 +1467,7 @@ Module SQLDumper_Console
             OReader.Close()
             OConn.CloseConnection()
 
-            Return strContraints
+            Return HasContraints
         Catch ex As Exception
             ErrorMessage(ex.Message, _
                 "Error trying to check contraints into the table.")

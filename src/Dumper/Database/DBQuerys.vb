@@ -53,7 +53,7 @@ Public Class DBQuerys
         End If
 
     End Function
-    Public Shared Function GetOrdererTables(ByVal XmlIds As String) As String
+    Public Shared Function GetOrderedTables(ByVal XmlIds As String) As String
         ' Single quotes in XmlIds are doubled because the XML is embedded in a T-SQL string
         ' literal.
         Dim querys As String = "declare @xml_hndl int " & vbCrLf & _
@@ -344,7 +344,7 @@ Public Class DBQuerys
                 Dim tbl As Info.Table = CType(chkTable(i - 1), Info.Table)
                 xItems.AddItem(tbl.ID.ToString)
             Next
-            Return GetOrdererTables(xItems.ToString)
+            Return GetOrderedTables(xItems.ToString)
         Catch ex As Exception
             MessageBox.Show(ex.Message)
         End Try

@@ -9,7 +9,7 @@ Public Class DBReader
 #Region " Data Members "
     Private _sqldatareader As SqlDataReader
     Private _oledbdatareader As OleDb.OleDbDataReader
-    Private _odbcaatareader As Odbc.OdbcDataReader
+    Private _odbcdatareader As Odbc.OdbcDataReader
     Private _Provider As SQLDumperConsole.Dumper.Types.Providers
 #End Region
 
@@ -23,7 +23,7 @@ Public Class DBReader
         _Provider = Types.Providers.OLEDB
     End Sub
     Public Sub New(ByVal DataReader As Odbc.OdbcDataReader)
-        _odbcaatareader = DataReader
+        _odbcdatareader = DataReader
         _Provider = Types.Providers.ODBC
     End Sub
     ''' <summary>
@@ -44,7 +44,7 @@ Public Class DBReader
             Case Types.Providers.OLEDB
                 Return _oledbdatareader.Read
             Case Types.Providers.ODBC
-                Return _odbcaatareader.Read
+                Return _odbcdatareader.Read
         End Select
 
     End Function
@@ -58,7 +58,7 @@ Public Class DBReader
             Case Types.Providers.OLEDB
                 Return _oledbdatareader.Item(i)
             Case Types.Providers.ODBC
-                Return _odbcaatareader.Item(i)
+                Return _odbcdatareader.Item(i)
         End Select
         Return New Object
     End Function
@@ -69,7 +69,7 @@ Public Class DBReader
             Case Types.Providers.OLEDB
                 Return _oledbdatareader.Item(name)
             Case Types.Providers.ODBC
-                Return _odbcaatareader.Item(name)
+                Return _odbcdatareader.Item(name)
         End Select
         Return New Object
     End Function
@@ -83,7 +83,7 @@ Public Class DBReader
             Case Types.Providers.OLEDB
                 Return _oledbdatareader.HasRows
             Case Types.Providers.ODBC
-                Return _odbcaatareader.HasRows
+                Return _odbcdatareader.HasRows
         End Select
 
     End Function
@@ -97,7 +97,7 @@ Public Class DBReader
             Case Types.Providers.OLEDB
                 Return _oledbdatareader.FieldCount
             Case Types.Providers.ODBC
-                Return _odbcaatareader.FieldCount
+                Return _odbcdatareader.FieldCount
         End Select
     End Function
     ''' <summary>
@@ -110,7 +110,7 @@ Public Class DBReader
             Case Types.Providers.OLEDB
                 _oledbdatareader.Close()
             Case Types.Providers.ODBC
-                _odbcaatareader.Close()
+                _odbcdatareader.Close()
         End Select
     End Sub
 #End Region

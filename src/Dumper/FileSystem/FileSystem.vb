@@ -22,7 +22,7 @@ Public Class FileSystem
         ' measured in units of 1,024,000. Example: a 900,000-byte file plus 150,000 characters
         ' gives 1.025, so with MAX_FILE_SIZE = 1 the text goes to the next part. With
         ' MAX_FILE_SIZE left at 0, every write rolls over.
-        Dim syx As Double
+        Dim fileSize As Double
         Dim strFilename As String
         If FileCount > 0 Then
             strFilename = String.Concat(filePath, ".", General.Utils.Zero10(FileCount))
@@ -31,9 +31,9 @@ Public Class FileSystem
         End If
 
         ' strText.Length counts characters, not encoded bytes.
-        syx = CheckFileSize(strFilename & fileExtension, strText.Length)
+        fileSize = CheckFileSize(strFilename & fileExtension, strText.Length)
 
-        If syx >= MAX_FILE_SIZE Then
+        If fileSize >= MAX_FILE_SIZE Then
             ' The counter moves on by one only. An existing next part is appended to without
             ' checking its size.
             FileCount += 1

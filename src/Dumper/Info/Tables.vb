@@ -43,7 +43,7 @@ Public Class Table
 
     Public ReadOnly Property BigName() As String
         Get
-            Return CHARS.FilterTblName(Owner & "." & Name, False)
+            Return Chars.FilterTblName(Owner & "." & Name, False)
         End Get
     End Property
 
