@@ -482,7 +482,6 @@ Module SQLDumper_Console
         Dim count As Integer
         Dim current_tbl_bkp As String = ""
         Dim idx As Integer
-        Dim flg As Boolean
         Dim tbl_name As String
         Dim tmpTable As New Table
 
@@ -534,13 +533,7 @@ Module SQLDumper_Console
 
                 ' Any error while reading the sort result is treated as a timeout. Yes returns
                 ' True and the dump goes on in the current order.
-                flg = (MessageBox.Show("Sorting tables was taking to long. Do you want to continue without sorting?", My.Application.Info.Title, MessageBoxButtons.YesNo) = DialogResult.Yes)
-
-                If flg Then
-                    Return True
-                End If
-
-                Return False
+                Return MessageBox.Show("Sorting tables was taking to long. Do you want to continue without sorting?", My.Application.Info.Title, MessageBoxButtons.YesNo) = DialogResult.Yes
             End Try
 
             ' A failure while closing falls through to the final Return True, so the sort is still
@@ -1059,8 +1052,6 @@ Module SQLDumper_Console
 
         Dim tmpfilename As String
 
-        Dim p_datarow_str As String
-
         Dim insert_str As String
         Dim p_data_box As New StringBuilder
         Dim p_data As StringBuilder
@@ -1098,7 +1089,7 @@ Module SQLDumper_Console
                     For count = 0 To DB_Reader.FieldCount - 1
 
                         If Not (DB_Reader.Item(count).GetType.ToString = "System.DBNull") Then
-                            Select Case CStr(DB_Reader.Item(count).GetType.ToString)
+                            Select Case DB_Reader.Item(count).GetType.ToString
                                 Case "System.Int16", "System.Int32", "System.Int64", "System.Double", "System.Decimal"
                                     varFieldValue = CStr(DB_Reader.Item(count)).Replace(",", ".")
                                 Case "System.String"
@@ -1129,10 +1120,8 @@ Module SQLDumper_Console
                         End If
                     Next
 
-                    p_datarow_str = p_data.ToString
-
                     p_data_box.Append(insert_str)
-                    p_data_box.Append("VALUES (" + p_datarow_str + ")")
+                    p_data_box.Append("VALUES (" + p_data.ToString + ")")
                     p_data_box.Append(Environment.NewLine)
 
                     ' Same flush rule as in Exec_InsertInto: after rows 1001, 2001 and so on, each
@@ -1489,8 +1478,7 @@ Module SQLDumper_Console
 
             RestartPrgbar()
 
-            Dim max As Integer = CalculateMaxRows()
-            prgBar_Maximum = max
+            prgBar_Maximum = CalculateMaxRows()
 
             prgBar = 0
             lbl_percent = "0 %"
@@ -1777,7 +1765,7 @@ Module SQLDumper_Console
                         For Each node In subNode.Item("tables").ChildNodes
                             ' The first attribute of each table or view node holds its name. Names
                             ' not found in the loaded lists are skipped.
-                            attr = DirectCast(node.Attributes(0), XmlAttribute)
+                            attr = node.Attributes(0)
 
                             TmpTable = FindTableInfo(Chars.FilterOwner(attr.Value))
 
@@ -1808,7 +1796,7 @@ Module SQLDumper_Console
                     'VIEWS
                     If subNode.Item("views").HasChildNodes Then
                         For Each node In subNode.Item("views").ChildNodes
-                            attr = DirectCast(node.Attributes(0), XmlAttribute)
+                            attr = node.Attributes(0)
 
                             TmpTable = FindViewInfo(Chars.FilterOwner(attr.Value))
 

@@ -56,7 +56,7 @@ Public Class DBQuerys
     Public Shared Function GetOrderedTables(ByVal XmlIds As String) As String
         ' Single quotes in XmlIds are doubled because the XML is embedded in a T-SQL string
         ' literal.
-        Dim querys As String = "declare @xml_hndl int " & vbCrLf & _
+        Return "declare @xml_hndl int " & vbCrLf & _
                 "exec sp_xml_preparedocument @xml_hndl OUTPUT, '" & Replace(XmlIds, "'", "''") & "'" & vbCrLf & _
                 "declare @tbl_selected TABLE(table_id int)" & vbCrLf & _
                 "Insert Into @tbl_selected " & vbCrLf & _
@@ -329,7 +329,6 @@ Public Class DBQuerys
                 "SELECT t.*,st.name as 'name_type', sc.name as 'name_column', colorder, t.id, tc.CONSTRAINT_TYPE FROM @tbl t INNER JOIN syscolumns sc ON t.id = sc.id INNER JOIN systypes st ON sc.xtype = st.xtype AND sc.xusertype = st.xusertype LEFT OUTER JOIN INFORMATION_SCHEMA.CONSTRAINT_COLUMN_USAGE ccu ON sc.name = ccu.COLUMN_NAME AND OBJECT_NAME(sc.id) = ccu.TABLE_NAME LEFT OUTER JOIN INFORMATION_SCHEMA.TABLE_CONSTRAINTS tc ON tc.CONSTRAINT_NAME = ccu.CONSTRAINT_NAME AND tc.TABLE_NAME = ccu.TABLE_NAME ORDER BY order_id ASC, t.name ASC,sc.colorder" & vbCrLf & _
                 "" & vbCrLf & _
                 ""
-        Return querys
     End Function
     ''' <summary>
     ''' Puts the ID of each Info.Table in chkTable into the XML list and returns the ordered-table

@@ -8,8 +8,7 @@ Public Class Utils
         Dim sb As StringBuilder = New StringBuilder()
         sb.Append("0x")
         For i As Integer = 0 To Binary.Length - 1
-            Dim S As String = Binary(i).ToString("X2")
-            sb.Append(S)
+            sb.Append(Binary(i).ToString("X2"))
             System.Windows.Forms.Application.DoEvents()
         Next
         Return sb.ToString()

@@ -100,8 +100,7 @@ Public Class Table
     Public Sub AddColumn(ByVal ColumnName As String, ByVal OrderId As Integer, ByVal Type As String, ByVal ConstraintType As String, ByVal isIdentity As Boolean)
 
         Me.isIdentity = (isIdentity Or Me.isIdentity)
-        Dim X As New Column(CLng(OrderId), ColumnName, Type, ConstraintType, isIdentity)
-        Columns.Add(X)
+        Columns.Add(New Column(OrderId, ColumnName, Type, ConstraintType, isIdentity))
 
     End Sub
 
